@@ -1,4 +1,4 @@
-Imports Interop = System.Runtime.InteropServices
+Imports System.Runtime.InteropServices
 
 
 Public Class DeviceID
@@ -63,7 +63,7 @@ Public Class DeviceID
                 'It worked, no more work to do
                 success = True
             Else
-                Select Case (Interop.Marshal.GetLastWin32Error())
+                Select Case (Marshal.GetLastWin32Error())
                     Case ERROR_NOT_SUPPORTED
                         Throw New Exception("IOCTL_HAL_GET_DEVICEID is not " _
                                             + "supported on this device")

@@ -1,5 +1,19 @@
 Option Explicit On 
 Option Strict On
+''' <summary>
+''' The value of a cell, written as its digit in the puzzle XML and the row strings.
+''' </summary>
+Friend Enum Gridval As Short
+    Undefined = 0
+    Water = 1
+    Submarine = 2
+    Left = 3
+    Right = 4
+    Top = 5
+    Bottom = 6
+    Middle = 7
+    Segment = 8
+End Enum
 Friend Class GridCell
 
     Private pValue As Gridval
