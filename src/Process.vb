@@ -1,6 +1,7 @@
 Imports System.Runtime.InteropServices
 
 ' Create Process Info Class to hold process info
+<StructLayout(LayoutKind.Sequential)> _
 Public Class ProcessInfo
     Public hProcess As IntPtr
     Public hThread As IntPtr
