@@ -337,10 +337,11 @@ Friend Class Yubotu
             tmp = GetNodeText(doc.DocumentElement, "Info/number")
             If tmp.Length Then
                 pPuzzleNumber = CLng(tmp)
-                ' The last digit of the number gives the level. Larger-grid digits fall back
-                ' to Beginner here, and pOrigLevel is not set.
+                ' The last digit of the number gives the level. As in GenerateNew, pOrigLevel
+                ' keeps it, and larger-grid digits 5 to 7 map back to 0 to 2.
                 pDifficulty = CShort(CType(tmp.Substring(tmp.Length - 1, 1), Short))
-                If pDifficulty > 2 Then pDifficulty = level.Beginner
+                pOrigLevel = pDifficulty
+                If pDifficulty > 2 Then pDifficulty -= 5
             Else
                 pPuzzleNumber = 0
             End If
