@@ -202,9 +202,9 @@ Friend Class MainForm
             Case Gridval.Submarine : g.FillEllipse(Brushes.Black, ship)
             Case Gridval.Middle : g.FillRectangle(Brushes.Black, ship)
             Case Gridval.Segment : g.FillRectangle(Brushes.Gray, Rectangle.Inflate(r, -6, -6))
-            Case Else
+            Case Gridval.Left, Gridval.Right, Gridval.Top, Gridval.Bottom
                 ' An end is round on its own side and square on the side that the ship goes on.
-                If v <> Gridval.Undefined Then g.FillEllipse(Brushes.Black, ship)
+                g.FillEllipse(Brushes.Black, ship)
                 If v = Gridval.Left Then g.FillRectangle(Brushes.Black, ship.X + half, ship.Y, ship.Width - half, ship.Height)
                 If v = Gridval.Right Then g.FillRectangle(Brushes.Black, ship.X, ship.Y, half, ship.Height)
                 If v = Gridval.Top Then g.FillRectangle(Brushes.Black, ship.X, ship.Y + half, ship.Width, ship.Height - half)
