@@ -176,10 +176,12 @@ Friend Class MainForm
     Protected Overrides Sub OnMouseDown(ByVal e As MouseEventArgs)
         ' Cell (row, col) starts half a cell in from the corner.
         Dim row As Short = (e.Y + CELL \ 2) \ CELL, col As Short = (e.X + CELL \ 2) \ CELL
-        If row >= 1 AndAlso col >= 1 AndAlso row <= Game.GridSize AndAlso col <= Game.GridSize Then Say(ClickCell(row, col))
+        If Not mnuCancel.Enabled AndAlso row >= 1 AndAlso col >= 1 AndAlso row <= Game.GridSize AndAlso col <= Game.GridSize Then Say(ClickCell(row, col))
     End Sub
 
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
+        ' While a new puzzle is being made (Cancel is enabled), its cells are not there yet.
+        If mnuCancel.Enabled Then Return
         Dim n As Short = Game.GridSize
         For row As Short = 1 To n
             For col As Short = 1 To n

@@ -3,13 +3,17 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub NewAt12x12GivesA12x12GridWithItsTotals()
+        ' Shown, as the program shows it: the engine lets the window paint while it makes the grid.
         Dim w As New MainForm
+        w.Show()
         Assert.Equal(10, w.Game.GridSize)
         Assert.Equal("", w.NewPuzzle(Yubotu.level.Advanced_15))
         Assert.Equal(12, w.Game.GridSize)
         Assert.Equal(35, Enumerable.Range(1, 12).Sum(Function(i) w.Game.RowTotal(i)))
         Assert.Equal(35, Enumerable.Range(1, 12).Sum(Function(i) w.Game.ColTotal(i)))
         Assert.Contains(w.Game.PuzzleNumber.ToString(), w.Text)
+        Assert.True(w.Visible)
+        w.Close()
     End Sub
 
     <Fact>
