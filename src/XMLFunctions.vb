@@ -55,7 +55,7 @@ Public Class XMLFunctions
         val = GetAttrib(Node, attr)
         If val.Length = 0 Then Return 0
         Try
-            Return CType(val, Int16)
+            Return CType(val, Integer)
         Catch ex As System.Exception
             Return 0
         End Try
@@ -107,8 +107,8 @@ Public Class XMLFunctions
         i = CType(s.IndexOf(","), Int16)
         If i < 0 Then Return New Point
         Try
-            Return New Point(CType(s.Substring(0, i), Int16), _
-                CType(s.Substring(i + 1), Int16))
+            Return New Point(CType(s.Substring(0, i), Integer), _
+                CType(s.Substring(i + 1), Integer))
         Catch ex As System.Exception
             Return New Point
         End Try
@@ -126,10 +126,10 @@ Public Class XMLFunctions
         End If
         Try
             Return New Rectangle( _
-                CType(sr(0).Trim, Int16), _
-                CType(sr(1).Trim, Int16), _
-                CType(sr(2).Trim, Int16), _
-                CType(sr(3).Trim, Int16))
+                CType(sr(0).Trim, Integer), _
+                CType(sr(1).Trim, Integer), _
+                CType(sr(2).Trim, Integer), _
+                CType(sr(3).Trim, Integer))
         Catch ex As System.Exception
             Return New Rectangle
         End Try
@@ -137,7 +137,7 @@ Public Class XMLFunctions
     End Function
     Public Shared Function ConvertToColor(ByVal colorstr As String) As System.Drawing.Color
         If colorstr.Length = 0 Then Return Color.Empty
-        Dim s() As String = Split(colorstr.Replace(",", " "))
+        Dim s() As String = colorstr.Replace(",", " ").Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         If UBound(s) <> 2 Then Return Color.Empty
         Return Color.FromArgb(CType(s(0), Integer), CType(s(1), Integer), CType(s(2), Integer))
     End Function

@@ -393,12 +393,11 @@ Friend Class Yubotu
     '-------------------------------------------------------------------------------------
     'grid save and convert to xml data
     Public Sub Save(ByVal fname As String)
-        Dim sw As StreamWriter
         Try
-            ' An existing file is overwritten.
-            sw = New StreamWriter(fname, False)
-            sw.Write(XML())
-            sw.Close()
+            ' An existing file is overwritten. Using closes it also when writing fails.
+            Using sw As New StreamWriter(fname, False)
+                sw.Write(XML())
+            End Using
         Catch ex As Exception
             Throw New ApplicationException("Unable to write file " & fname)
         End Try
@@ -893,7 +892,7 @@ Friend Class Yubotu
         End If
         With spot
             'mark the cells that every possible position of the ship covers
-            For row = .Extra To .Len - .Extra
+            For row = .Extra To .Len - 1
                 'must make sure we don't change a ship cell to cell marked segment
                 xcol = .Col + row
                 ' Only undefined cells are marked. This stops a cell that already shows its
@@ -916,7 +915,7 @@ Friend Class Yubotu
         End If
         With spot
             'mark the cells that every possible position of the ship covers
-            For col = .Extra To .Len - .Extra
+            For col = .Extra To .Len - 1
                 xrow = .Row + col
                 If pPuzzle(xrow, .Col).Value = Gridval.Undefined Then SetCellValue(pPuzzle(xrow, .Col), Gridval.Segment, messg)
             Next
@@ -1440,13 +1439,14 @@ Friend Class Yubotu
                 halt = 5 : limit2 = 8
             End If
         End If
-        ' After 20 failed grids, one more segment and one more fixed cell are allowed.
-        If attempt > 20 Then
-            halt += 1 : limit2 += 1
+        ' After 20 failed grids, one more segment and one more fixed cell are allowed, and
+        ' more after 30 and 40.
+        If attempt > 40 Then 'take no prisoners
+            halt += 3 : limit2 += 5
         ElseIf attempt > 30 Then 'more aggressive
             halt += 2 : limit2 += 3
-        ElseIf attempt > 40 Then 'take no prisoners
-            halt += 3 : limit2 += 5
+        ElseIf attempt > 20 Then
+            halt += 1 : limit2 += 1
         End If
 
 
@@ -1540,7 +1540,11 @@ Friend Class Yubotu
         Next
         For col As Short = 1 To pGridSize
             If colSegCnt(col) = 2 And KnownInCol(col) = 0 Then
-                IX = answerGrid(col).IndexOf(CStr(5))
+                ' answerGrid holds rows only, so IX is found as the row of the column's Top part.
+                IX = 0
+                For row As Short = 1 To pGridSize
+                    If pPuzzle(row, col).Ans = Gridval.Top Then IX = row
+                Next
                 If IX > 0 Then
                     'in this case, adjacent cells will not be fixed already because there are no knowns
                     If AddToFixed(IX + RandomRange(0, 1), col) Then Return True
@@ -1726,7 +1730,7 @@ Friend Class Yubotu
         'Next check the segment count to boost the first ship strategy (row or col)
         row = RowMostSegments()
         col = ColMostSegments()
-        If row > col Then
+        If rowSegCnt(row) > colSegCnt(col) Then
             'we should check cols
             For col = 2 To pGridSize - 1
                 If pPuzzle(row, col).Value = Gridval.Undefined And _
