@@ -150,7 +150,7 @@ Friend Class Yubotu
         pOrigLevel = pDifficulty
         ' Level digits 5 to 7 select the 12 × 12 grid and are mapped back to 0 to 2 for the
         ' solving strategies. pOrigLevel keeps the digit as given.
-        If Me.pDifficulty > 2 Then
+        If Me.pDifficulty > level.Advanced Then
             GridSize = 12
             pDifficulty -= 5
         Else
@@ -220,7 +220,7 @@ Friend Class Yubotu
                     ' Border cells are shown from the start, so neighbour checks always see
                     ' them as water.
                     If col = 0 Or col = pGridSize1 Or row = 0 Or row = pGridSize1 Then cell.Value = cell.Ans
-                    If cell.Ans > 1 Then
+                    If cell.Ans > Gridval.Water Then
                         rowSegCnt(row) += 1
                         colSegCnt(col) += 1
                     End If
@@ -235,7 +235,7 @@ Friend Class Yubotu
             cnt = 0
             For row = 1 To pGridSize
                 For col = 1 To pGridSize
-                    If pPuzzle(row, col).Ans > 1 Then cnt += 1
+                    If pPuzzle(row, col).Ans > Gridval.Water Then cnt += 1
                 Next
             Next
 
@@ -341,7 +341,7 @@ Friend Class Yubotu
                 ' keeps it, and larger-grid digits 5 to 7 map back to 0 to 2.
                 pDifficulty = CShort(CType(tmp.Substring(tmp.Length - 1, 1), Short))
                 pOrigLevel = pDifficulty
-                If pDifficulty > 2 Then pDifficulty -= 5
+                If pDifficulty > level.Advanced Then pDifficulty -= 5
             Else
                 pPuzzleNumber = 0
             End If
@@ -373,7 +373,7 @@ Friend Class Yubotu
             For row = 1 To pGridSize
                 rowSegCnt(row) = 0
                 For col = 1 To pGridSize
-                    If pPuzzle(row, col).Ans > 1 Then
+                    If pPuzzle(row, col).Ans > Gridval.Water Then
                         rowSegCnt(row) += 1
                         colSegCnt(col) += 1
                     End If
@@ -482,7 +482,7 @@ Friend Class Yubotu
                 cnt = 1
                 For Each cell In solveCellList
                     test = cell.Value.ToString
-                    If cell.Value >= 3 And cell.Value <= 7 Then test &= " Segment"
+                    If cell.Value >= Gridval.Left And cell.Value <= Gridval.Middle Then test &= " Segment"
                     tmp = "Cell in row " & cell.Row & ", col " & cell.Col & " is " & test & " - " & solveCellMessages.Item(cnt)
                     sb.Append(vbCrLf & "<cell value='" & CInt(cell.Value) & "' row='" & cell.Row & "' col='" & cell.Col & "' mess='" & tmp & "'/>")
                     ' With oneOnly set, only the first recorded cell is written out.
@@ -546,7 +546,7 @@ Friend Class Yubotu
 
         For row As Short = 1 To pGridSize
             For col As Short = 1 To pGridSize
-                If pPuzzle(row, col).Value > 1 Then cnt += 1
+                If pPuzzle(row, col).Value > Gridval.Water Then cnt += 1
             Next
         Next
         Return cnt
@@ -558,7 +558,7 @@ Friend Class Yubotu
 
         For row As Short = 1 To pGridSize
             For col As Short = 1 To pGridSize
-                If pPuzzle(row, col).Value >= 1 Then cnt += 1
+                If pPuzzle(row, col).Value >= Gridval.Water Then cnt += 1
             Next
         Next
         Return cnt
@@ -585,7 +585,7 @@ Friend Class Yubotu
                 ' An undefined cell is never counted. A plain segment is wrong only where the
                 ' answer is water, because any ship part fits it. Every other value must equal
                 ' the answer exactly.
-                If pPuzzle(row, col).Value > 0 Then
+                If pPuzzle(row, col).Value > Gridval.Undefined Then
                     If pPuzzle(row, col).Value = Gridval.Segment Then
                         If pPuzzle(row, col).Ans = Gridval.Water Then cnt += 1
                     Else
@@ -990,7 +990,7 @@ Friend Class Yubotu
                 For ix = 1 To pGridSize
                     ' The candidate is rejected if its len cells plus the ship cells already
                     ' shown elsewhere in the row exceed the row total.
-                    If (ix < col Or ix >= col + len) AndAlso pPuzzle(row, ix).Value > 1 Then
+                    If (ix < col Or ix >= col + len) AndAlso pPuzzle(row, ix).Value > Gridval.Water Then
                         cnt += 1
                     End If
                 Next
@@ -1015,7 +1015,7 @@ Friend Class Yubotu
                             'check if there are too many of the main cell together with this spot
                             cnt = len
                             For ix = 1 To pGridSize
-                                If (ix < col Or ix >= col + len) AndAlso pPuzzle(row, ix).Value > 1 Then
+                                If (ix < col Or ix >= col + len) AndAlso pPuzzle(row, ix).Value > Gridval.Water Then
                                     cnt += 1
                                 End If
                             Next
@@ -1054,7 +1054,7 @@ Friend Class Yubotu
                 spot = New ShipSpot(row, col, len, False)
                 cnt = len
                 For ix = 1 To pGridSize
-                    If (ix < row Or ix >= row + len) AndAlso pPuzzle(ix, col).Value > 1 Then
+                    If (ix < row Or ix >= row + len) AndAlso pPuzzle(ix, col).Value > Gridval.Water Then
                         cnt += 1
                     End If
                 Next
@@ -1074,7 +1074,7 @@ Friend Class Yubotu
                             'check if there are too many of the main cell together with this spot
                             cnt = len
                             For ix = 1 To pGridSize
-                                If (ix < row Or ix >= row + len) AndAlso pPuzzle(ix, col).Value > 1 Then
+                                If (ix < row Or ix >= row + len) AndAlso pPuzzle(ix, col).Value > Gridval.Water Then
                                     cnt += 1
                                 End If
                             Next
@@ -1100,7 +1100,7 @@ Friend Class Yubotu
         ' The scan runs through the border cell at pGridSize1, so a run that touches the last
         ' column is still closed by water.
         For col = 1 To pGridSize1
-            If pPuzzle(row, col).Value > 1 Then
+            If pPuzzle(row, col).Value > Gridval.Water Then
                 If Zship.len = 0 Then
                     If pPuzzle(row, col - 1).Value = Gridval.Water Then
                         Zship.startPos = col : Zship.len = 1 : Zship.unknown = 0
@@ -1136,7 +1136,7 @@ Friend Class Yubotu
         Dim row As Short
         Dim Zship As ship
         For row = 1 To pGridSize1
-            If pPuzzle(row, col).Value > 1 Then
+            If pPuzzle(row, col).Value > Gridval.Water Then
                 If Zship.len = 0 Then
                     If pPuzzle(row - 1, col).Value = Gridval.Water Then
                         Zship.startPos = row : Zship.len = 1 : Zship.unknown = 0
@@ -1167,7 +1167,7 @@ Friend Class Yubotu
         Dim cnt As Short = 0
 
         For col As Short = 1 To pGridSize
-            If pPuzzle(row, col).Value > 1 Then cnt += 1
+            If pPuzzle(row, col).Value > Gridval.Water Then cnt += 1
         Next
         Return cnt
     End Function
@@ -1175,7 +1175,7 @@ Friend Class Yubotu
         Dim cnt As Short = 0
 
         For row As Short = 1 To pGridSize
-            If pPuzzle(row, col).Value > 1 Then cnt += 1
+            If pPuzzle(row, col).Value > Gridval.Water Then cnt += 1
         Next
         Return cnt
     End Function
@@ -1249,7 +1249,7 @@ Friend Class Yubotu
         Dim known As Short
         Dim undef As Short
         For col = 1 To pGridSize
-            If pPuzzle(row, col).Value > 1 Then
+            If pPuzzle(row, col).Value > Gridval.Water Then
                 known += 1
             ElseIf pPuzzle(row, col).Value = Gridval.Undefined Then
                 undef += 1
@@ -1266,7 +1266,7 @@ Friend Class Yubotu
         Dim known As Short
         Dim undef As Short
         For row = 1 To pGridSize
-            If pPuzzle(row, col).Value > 1 Then
+            If pPuzzle(row, col).Value > Gridval.Water Then
                 known += 1
             ElseIf pPuzzle(row, col).Value = Gridval.Undefined Then
                 undef += 1
@@ -1406,7 +1406,7 @@ Friend Class Yubotu
             For col As Short = 1 To pGridSize
                 ' Looking one cell beyond the grid lands on the border ring, which is already
                 ' water and is left alone.
-                If pGrid(row, col) > 1 Then 'not water and not undefined
+                If pGrid(row, col) > Gridval.Water Then 'not water and not undefined
                     For row2 As Short = row - 1 To row + 1
                         For col2 As Short = col - 1 To col + 1
                             If pGrid(row2, col2) = Gridval.Undefined Then
@@ -1491,10 +1491,10 @@ Friend Class Yubotu
         If pPuzzle(row, col).Fixed Then Return False
         ' Only an unshown ship cell is fixed, and only one with no shown or fixed neighbour.
         ' This keeps the givens from touching one another.
-        If pPuzzle(row, col).Ans <= 1 Or pPuzzle(row, col).Value > 0 Then Return False
+        If pPuzzle(row, col).Ans <= Gridval.Water Or pPuzzle(row, col).Value > Gridval.Undefined Then Return False
         For Each cell In AdjacentCells(row, col)
             If cell.Fixed Then Return False
-            If cell.Value > 0 Then Return False
+            If cell.Value > Gridval.Undefined Then Return False
         Next
         ' A fixed cell shows its answer as a given.
         pPuzzle(row, col).Fixed = True
@@ -1529,7 +1529,7 @@ Friend Class Yubotu
         For row As Short = 1 To pGridSize
             If rowSegCnt(row) = 2 And KnownInRow(row) = 0 Then
                 'ignoring already known singles even if they eliminate one of the two, solve at a higher level
-                IX = answerGrid(row).IndexOf(CStr(3))
+                IX = answerGrid(row).IndexOf(CStr(Gridval.Left))
                 ' IX is the column of the chosen part in the row string. A random offset of 0
                 ' or 1 fixes that cell or the cell after it.
                 If IX > 0 Then
@@ -1578,12 +1578,12 @@ Friend Class Yubotu
         Dim ix As Short
         For row As Short = 1 To pGridSize
             If row = 1 Or row = pGridSize Then  'horizontal, look for col
-                ix = answerGrid(row).IndexOf(CStr(7))
+                ix = answerGrid(row).IndexOf(CStr(Gridval.Middle))
             Else                                                                            'vertical, look for row
                 ' Inside rows, only columns 1 and pGridSize are checked for a middle part,
                 ' because there it must run vertically.
-                If answerGrid(row).Substring(1, 1) = CStr(7) Then ix = 1
-                If answerGrid(row).Substring(pGridSize, 1) = CStr(7) Then ix = pGridSize
+                If answerGrid(row).Substring(1, 1) = CStr(Gridval.Middle) Then ix = 1
+                If answerGrid(row).Substring(pGridSize, 1) = CStr(Gridval.Middle) Then ix = pGridSize
             End If
             If ix > 0 Then
                 'must check adjacent cells are not already fixed, and don't create connecting segments
@@ -1597,11 +1597,11 @@ Friend Class Yubotu
     End Function
     Private Function FixHalfDestroyer() As Boolean
         Dim ix As Short
-        ix = answerGrid(2).IndexOf(CStr(6))
+        ix = answerGrid(2).IndexOf(CStr(Gridval.Bottom))
         If ix > 0 AndAlso AddToFixed(2, ix) Then
             Return True
         Else
-            ix = answerGrid(pGridSize - 1).IndexOf(CStr(5))
+            ix = answerGrid(pGridSize - 1).IndexOf(CStr(Gridval.Top))
             If ix > 0 AndAlso AddToFixed(pGridSize - 1, ix) Then Return True
 
             For row As Short = 1 To pGridSize
@@ -1627,7 +1627,7 @@ Friend Class Yubotu
                 'make sure no adjacent cells would be fixed
                 cells = AdjacentCells(row, col)
                 For col2 = 0 To cells.Count - 1
-                    If cells(col2).Value > 0 Then Exit For
+                    If cells(col2).Value > Gridval.Undefined Then Exit For
                 Next
                 ' col2 reaches the list count only when no neighbour is already shown.
                 If col2 >= cells.Count Then
@@ -1676,7 +1676,7 @@ Friend Class Yubotu
         row2 = row
 
         Do
-            If pPuzzle(row, col2).Ans > 1 Then
+            If pPuzzle(row, col2).Ans > Gridval.Water Then
                 If AddToFixed(row, col2) Then Return True
             End If
             col2 += 1
