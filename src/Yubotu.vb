@@ -128,13 +128,13 @@ Friend Class Yubotu
     Public Function GenerateNew(Optional ByVal difficulty As Short = 0, Optional ByVal seed As Long = 0) As Boolean
         Dim row, col, cnt As Short
 
-        Dim pgsc As String
+        Dim seedText As String
 
         pCancel = False
         If seed > 0 Then
             pPuzzleNumber = seed
-            pgsc = seed.ToString
-            pDifficulty = pgsc.Substring(pgsc.Length - 1, 1)
+            seedText = seed.ToString
+            pDifficulty = seedText.Substring(seedText.Length - 1, 1)
         Else
             ' The puzzle number is the seconds since midnight times ten, plus the level. For
             ' example, 13:05:20 gives 47120, so the number is 471201 at level 1. The largest
@@ -847,7 +847,7 @@ Friend Class Yubotu
         If pDifficulty = level.Intermediate Then usedDifficulty = True
     End Sub
     Private Sub PlaceShipInRow(ByVal spot As ShipSpot)
-        Dim row As Short
+        Dim col As Short
         Dim messg As String = "Only place for "
         If spot.Len = 4 Then
             messg &= "battleship"
@@ -857,8 +857,8 @@ Friend Class Yubotu
             messg &= "carrier"
         End If
         'set all cells in a space that is only big enough for a longer ship
-        For row = spot.Col To spot.Col + spot.Len - 1
-            SetCellValue(pPuzzle(spot.Row, row), pPuzzle(spot.Row, row).Ans, messg)
+        For col = spot.Col To spot.Col + spot.Len - 1
+            SetCellValue(pPuzzle(spot.Row, col), pPuzzle(spot.Row, col).Ans, messg)
         Next
     End Sub
     Private Sub PlaceShipInCol(ByVal spot As ShipSpot)
@@ -877,7 +877,7 @@ Friend Class Yubotu
         Next
     End Sub
     Private Sub PlacePartShipInRow(ByVal spot As ShipSpot)
-        Dim row As Short
+        Dim offset As Short
         Dim xcol As Short
         ' A space with Extra positions of slack allows starts from .Col to .Col + Extra. When
         ' Extra reaches Len, no cell lies under every placement.
@@ -892,9 +892,9 @@ Friend Class Yubotu
         End If
         With spot
             'mark the cells that every possible position of the ship covers
-            For row = .Extra To .Len - 1
+            For offset = .Extra To .Len - 1
                 'must make sure we don't change a ship cell to cell marked segment
-                xcol = .Col + row
+                xcol = .Col + offset
                 ' Only undefined cells are marked. This stops a cell that already shows its
                 ' exact part from being turned back into a plain segment.
                 If pPuzzle(.Row, xcol).Value = Gridval.Undefined Then SetCellValue(pPuzzle(.Row, xcol), Gridval.Segment, messg)
@@ -902,7 +902,7 @@ Friend Class Yubotu
         End With
     End Sub
     Private Sub PlacePartShipInCol(ByVal spot As ShipSpot)
-        Dim col As Short
+        Dim offset As Short
         Dim xrow As Short
         If spot.Extra >= spot.Len Then Exit Sub
         Dim messg As String = "Must be part of "
@@ -915,8 +915,8 @@ Friend Class Yubotu
         End If
         With spot
             'mark the cells that every possible position of the ship covers
-            For col = .Extra To .Len - 1
-                xrow = .Row + col
+            For offset = .Extra To .Len - 1
+                xrow = .Row + offset
                 If pPuzzle(xrow, .Col).Value = Gridval.Undefined Then SetCellValue(pPuzzle(xrow, .Col), Gridval.Segment, messg)
             Next
         End With
@@ -927,9 +927,9 @@ Friend Class Yubotu
         Dim match As System.Text.RegularExpressions.Match
         Dim ix As Short
         Dim place As New ShipSpotList
-        Dim spot As ShipSpot, oneLess As ShipSpot
-        Dim answer, curr As String
-        Dim badCheck, goodCheck As String
+        Dim spot As ShipSpot
+        Dim rowPattern, colPattern As String
+        Dim rowShip, colShip As String
         Dim cnt As Short
         Dim st As String
 
@@ -941,26 +941,26 @@ Friend Class Yubotu
                 Else
                     numToPlace = 3
                 End If
-                answer = "(0|1)(0|8|3)(0|8|7)(0|8|4)(0|1)"
-                curr = "(0|1)(0|8|5)(0|8|7)(0|8|6)(0|1)"
-                badCheck = "374"
-                goodCheck = "576"
+                rowPattern = "(0|1)(0|8|3)(0|8|7)(0|8|4)(0|1)"
+                colPattern = "(0|1)(0|8|5)(0|8|7)(0|8|6)(0|1)"
+                rowShip = "374"
+                colShip = "576"
             Case 4 'battleship
                 If pGridSize = 10 Then 'one in small grid, two on a big grid
                     numToPlace = 1
                 Else
                     numToPlace = 2
                 End If
-                answer = "(0|1)(0|8|3)(0|8|7)(0|8|7)(0|8|4)(0|1)"
-                curr = "(0|1)(0|8|5)(0|8|7)(0|8|7)(0|8|6)(0|1)"
-                badCheck = "3774"
-                goodCheck = "5776"
+                rowPattern = "(0|1)(0|8|3)(0|8|7)(0|8|7)(0|8|4)(0|1)"
+                colPattern = "(0|1)(0|8|5)(0|8|7)(0|8|7)(0|8|6)(0|1)"
+                rowShip = "3774"
+                colShip = "5776"
             Case 5 'carrier
                 numToPlace = 1
-                answer = "(0|1)(0|8|3)(0|8|7)(0|8|7)(0|8|7)(0|8|4)(0|1)"
-                curr = "(0|1)(0|8|5)(0|8|7)(0|8|7)(0|8|7)(0|8|6)(0|1)"
-                badCheck = "37774"
-                goodCheck = "57776"
+                rowPattern = "(0|1)(0|8|3)(0|8|7)(0|8|7)(0|8|7)(0|8|4)(0|1)"
+                colPattern = "(0|1)(0|8|5)(0|8|7)(0|8|7)(0|8|7)(0|8|6)(0|1)"
+                rowShip = "37774"
+                colShip = "57776"
         End Select
 
         'check rows first
@@ -972,13 +972,13 @@ Friend Class Yubotu
                 st &= CShort(pPuzzle(row, col).Value)
             Next
             'any placed ship in st is not for this ship, converted to xx
-            Do While st.IndexOf(badCheck) > 0
+            Do While st.IndexOf(rowShip) > 0
                 numToPlace -= 1
                 If numToPlace = 0 Then Return Nothing
-                ix = st.IndexOf(badCheck)
+                ix = st.IndexOf(rowShip)
                 st = st.Substring(0, ix) & "XX" & st.Substring(ix + 2)
             Loop
-            match = System.Text.RegularExpressions.Regex.Match(st, answer)
+            match = System.Text.RegularExpressions.Regex.Match(st, rowPattern)
             If match.Success Then
                 ' The match starts at the flanking cell before the run. Since a string index
                 ' equals a column, the ship starts at match index + 1. For example, a match at
@@ -1004,12 +1004,11 @@ Friend Class Yubotu
                 Do
                     ' The search goes on past the last start. A match at index 0 means the
                     ' window has only moved one cell inside the same open space.
-                    match = System.Text.RegularExpressions.Regex.Match(st.Substring(col), answer)
+                    match = System.Text.RegularExpressions.Regex.Match(st.Substring(col), rowPattern)
                     If match.Success = True Then
                         col += match.Index + 1
                         If match.Index = 0 Then
-                            oneLess = spot   'branch from any already built ship object
-                            oneLess.Extra += 1
+                            spot.Extra += 1 'extend the ship object already built
                         Else
                             spot = New ShipSpot(row, col, len, True)
                             'check if there are too many of the main cell together with this spot
@@ -1033,7 +1032,7 @@ Friend Class Yubotu
 
         'now check columns
         For col = 1 To pGridSize
-            ' Rows use answer and badCheck, and columns use curr and goodCheck. The two
+            ' Rows use rowPattern and rowShip, and columns use colPattern and colShip. The two
             ' pattern pairs differ only in their end-part digits.
             If colSegCnt(col) < len Then Continue For
             st = ""
@@ -1041,13 +1040,13 @@ Friend Class Yubotu
                 st &= CShort(pPuzzle(row, col).Value)
             Next
             'any placed ship in st is not for this ship, converted to xx
-            Do While st.IndexOf(goodCheck) > 0
+            Do While st.IndexOf(colShip) > 0
                 numToPlace -= 1
                 If numToPlace = 0 Then Return Nothing
-                ix = st.IndexOf(goodCheck)
+                ix = st.IndexOf(colShip)
                 st = st.Substring(0, ix) & "XX" & st.Substring(ix + 2)
             Loop
-            match = System.Text.RegularExpressions.Regex.Match(st, curr)
+            match = System.Text.RegularExpressions.Regex.Match(st, colPattern)
             If match.Success Then
                 row = match.Index + 1   'index is zero based and includes ship in front of index
                 'first check if ship can fit here, by checking non-main-ship
@@ -1063,12 +1062,11 @@ Friend Class Yubotu
                     If place.Count > numToPlace Then Return Nothing
                 End If
                 Do
-                    match = System.Text.RegularExpressions.Regex.Match(st.Substring(row), curr)
+                    match = System.Text.RegularExpressions.Regex.Match(st.Substring(row), colPattern)
                     If match.Success Then
                         row += match.Index + 1
                         If match.Index = 0 Then
-                            oneLess = spot  'branch from any already built ship object
-                            oneLess.Extra += 1
+                            spot.Extra += 1 'extend the ship object already built
                         Else
                             spot = New ShipSpot(row, col, len, False)
                             'check if there are too many of the main cell together with this spot
@@ -1422,31 +1420,31 @@ Friend Class Yubotu
     'fixed cells for the solve strategy
 
     Private Function DetermineFixedCells(ByVal attempt As Short) As Boolean
-        Dim cnt, row, halt, limit2, fails As Short
+        Dim cnt, fixedBefore, halt, maxFixed, fails As Short
         ' halt is how many fixed cells are chosen as segments before water is fixed instead.
-        ' limit2 caps the total fixed cells. For example, on 10 × 10 Beginner the first 3
+        ' maxFixed caps the total fixed cells. For example, on 10 × 10 Beginner the first 3
         ' givens are segments, and the puzzle must be solved by the 4th.
         If pGridSize = 10 Then
             If pDifficulty = level.Beginner Then
-                halt = 3 : limit2 = 4
+                halt = 3 : maxFixed = 4
             Else
-                halt = 2 : limit2 = 4
+                halt = 2 : maxFixed = 4
             End If
         Else
             If pDifficulty = level.Beginner Then
-                halt = 6 : limit2 = 8
+                halt = 6 : maxFixed = 8
             Else
-                halt = 5 : limit2 = 8
+                halt = 5 : maxFixed = 8
             End If
         End If
         ' After 20 failed grids, one more segment and one more fixed cell are allowed, and
         ' more after 30 and 40.
         If attempt > 40 Then 'take no prisoners
-            halt += 3 : limit2 += 5
+            halt += 3 : maxFixed += 5
         ElseIf attempt > 30 Then 'more aggressive
-            halt += 2 : limit2 += 3
+            halt += 2 : maxFixed += 3
         ElseIf attempt > 20 Then
-            halt += 1 : limit2 += 1
+            halt += 1 : maxFixed += 1
         End If
 
 
@@ -1456,8 +1454,8 @@ Friend Class Yubotu
             Do
                 ' This keeps the fixed count from before this step. If solving leaves that
                 ' count unchanged, no cell could be fixed, and the grid is given up.
-                row = cnt
-                If row >= halt Then
+                fixedBefore = cnt
+                If fixedBefore >= halt Then
                     FixWaterCell()
                 ElseIf Not FixASegment() Then
                     FixWaterCell()
@@ -1467,7 +1465,7 @@ Friend Class Yubotu
                 ' Solved with the current givens, so no more cells need fixing.
                 If PuzzleSolved() Then Exit Do
                 cnt = NumberFixed()
-                If cnt = row Or cnt >= limit2 Then
+                If cnt = fixedBefore Or cnt >= maxFixed Then
                     Return False
                 End If
             Loop
