@@ -35,7 +35,6 @@ Friend Class Yubotu
     Private answerGrid() As String 'used for a quick check of the answer for placement of ship segments
     Private maxSegments As Short
 
-    Private RegEx As System.Text.RegularExpressions.Regex
 
     Private solveCellList As New GridCellList 'list of cells filled in while solving
     Private solveCellMessages As New Collection
@@ -326,8 +325,8 @@ Friend Class Yubotu
                     ' The row comes from the attribute, while the column is the cell's
                     ' position among its siblings, starting at 1.
                     cell.Col = cnt : cell.Row = row
-                    cell.Ans = CShort(CType(ele1.GetAttribute("ans"), Short))
-                    cell.Value = CShort(CType(ele1.GetAttribute("value"), Short))
+                    cell.Ans = CShort(ele1.GetAttribute("ans"))
+                    cell.Value = CShort(ele1.GetAttribute("value"))
                     cell.Fixed = CBool(ele1.GetAttribute("fixed"))
 
                     pPuzzle(row, cnt) = cell
@@ -339,7 +338,7 @@ Friend Class Yubotu
                 pPuzzleNumber = CLng(tmp)
                 ' The last digit of the number gives the level. As in GenerateNew, pOrigLevel
                 ' keeps it, and larger-grid digits 5 to 7 map back to 0 to 2.
-                pDifficulty = CShort(CType(tmp.Substring(tmp.Length - 1, 1), Short))
+                pDifficulty = CShort(tmp.Substring(tmp.Length - 1, 1))
                 pOrigLevel = pDifficulty
                 If pDifficulty > level.Advanced Then pDifficulty -= 5
             Else
@@ -773,7 +772,7 @@ Friend Class Yubotu
         Next
     End Sub
     Private Sub FillIllegalWithWater()
-        Dim ix, IX1 As Short
+        Dim ix As Short
         Dim xCells As GridCellList
         Dim val(4) As Gridval
         For row As Short = 1 To pGridSize
@@ -804,8 +803,8 @@ Friend Class Yubotu
                     End If
                     ' The diagonals get back their saved values, so the test leaves no trace.
                     ' DiagonalCells returns at most four cells, which fits val(0 to 4).
-                    For IX1 = 0 To xCells.Count - 1
-                        xCells(IX1).Value = val(IX1)
+                    For ix = 0 To xCells.Count - 1
+                        xCells(ix).Value = val(ix)
                     Next
                 End If
             Next
@@ -1644,22 +1643,22 @@ Friend Class Yubotu
         Loop
     End Function
     Private Function FixMiddleSegment() As Boolean
-        Dim row, col, row2, col2 As Short
+        Dim row, col, row2 As Short
         'start in a random cell and go through all cells to find a middle segment
         row = RandomRange(1, pGridSize)
-        col2 = RandomRange(1, pGridSize)
+        col = RandomRange(1, pGridSize)
         row2 = row
 
         Do
 
-            If pPuzzle(row, col2).Ans = Gridval.Middle Then
-                If AddToFixed(row, col2) Then Return True
+            If pPuzzle(row, col).Ans = Gridval.Middle Then
+                If AddToFixed(row, col) Then Return True
             End If
 
 
-            col2 += 1
-            If col2 > pGridSize Then
-                col2 = 1
+            col += 1
+            If col > pGridSize Then
+                col = 1
                 row += 1
                 If row > pGridSize Then row = 1
                 If row = row2 Then Return False
@@ -1667,20 +1666,20 @@ Friend Class Yubotu
         Loop
     End Function
     Private Function FixRandomSegment() As Boolean
-        Dim row, col, row2, col2 As Short
+        Dim row, col, row2 As Short
         'don't want to fix a border because those are eliminated elsewhere, minimum increment is 2
         row = RandomRange(2, pGridSize)
-        col2 = RandomRange(2, pGridSize)
+        col = RandomRange(2, pGridSize)
         row2 = row
 
         Do
-            If pPuzzle(row, col2).Ans > Gridval.Water Then
-                If AddToFixed(row, col2) Then Return True
+            If pPuzzle(row, col).Ans > Gridval.Water Then
+                If AddToFixed(row, col) Then Return True
             End If
-            col2 += 1
-            If col2 > pGridSize Then
+            col += 1
+            If col > pGridSize Then
                 ' The wrap goes back to 2, so row 1 and column 1 are never fixed here.
-                col2 = 2
+                col = 2
                 row += 1
                 If row > pGridSize Then row = 2
                 If row = row2 Then Return False
@@ -1688,7 +1687,7 @@ Friend Class Yubotu
         Loop
     End Function
     Private Sub FixWaterCell()
-        Dim col, row, max, num, i As Short
+        Dim col, row, num As Short
         'first, see if a column has one undefined cell more than the number of
         'required ship parts - fixing its water leaves only ship
         For col = pGridSize To 1 Step -1
