@@ -8,9 +8,9 @@ Friend Class Yubotu
         Beginner = 0
         Intermediate = 1
         Advanced = 2
-        Beginner_15 = 5
-        Intermed_15 = 6
-        Advanced_15 = 7
+        Beginner_12 = 5
+        Intermediate_12 = 6
+        Advanced_12 = 7
     End Enum
     Friend Structure ship
         Friend len As Short

@@ -7,7 +7,7 @@ Public Class MainFormTests
         Dim w As New MainForm
         w.Show()
         Assert.Equal(10, w.Game.GridSize)
-        Assert.Equal("", w.NewPuzzle(Yubotu.level.Advanced_15))
+        Assert.Equal("", w.NewPuzzle(Yubotu.level.Advanced_12))
         Assert.Equal(12, w.Game.GridSize)
         Assert.Equal(35, Enumerable.Range(1, 12).Sum(Function(i) w.Game.RowTotal(i)))
         Assert.Equal(35, Enumerable.Range(1, 12).Sum(Function(i) w.Game.ColTotal(i)))
@@ -77,7 +77,7 @@ Public Class MainFormTests
     <Fact>
     Public Sub SaveThenOpenGivesTheSamePuzzle()
         Dim w As New MainForm
-        w.NewPuzzle(Yubotu.level.Intermed_15)
+        w.NewPuzzle(Yubotu.level.Intermediate_12)
         w.Hint()
         Dim file As String = IO.Path.GetTempFileName()
         Assert.Equal("", w.SavePuzzle(file))
