@@ -35,16 +35,16 @@ Public Class Registry
     Public Shared Function GetString(ByVal rootKey As RootKey, _
                 ByVal keyName As String, ByVal valueName As String) As String
         Dim value As String = ""
-        Dim strc As Char
+        Dim ch As Char
         Try
             Dim buf As Byte() = GetValue(rootKey, keyName, valueName)
             If buf IsNot Nothing Then
                 ' Convert the byte array to a string
                 Dim s As String = System.Text.Encoding.Unicode.GetString(buf, 0, buf.Length)
-                For i As Short = 0 To CShort(buf.Length - 1)
-                    strc = CChar(s.Substring(i, 1))
-                    If strc < Chr(32) Then Exit For
-                    value += strc
+                For i As Short = 0 To buf.Length - 1
+                    ch = CChar(s.Substring(i, 1))
+                    If ch < Chr(32) Then Exit For
+                    value += ch
                 Next i
             End If
         Catch
@@ -76,11 +76,11 @@ Public Class Registry
             If WinApi.RegOpenKeyEx(rootKey, keyName, 0, 0, handle) = 0 Then
                 ' Determine the size of the array to allocate
                 Dim length As Integer = 0
-                Dim tdw As Integer
-                WinApi.RegQueryValueEx(handle, valueName, 0, tdw, Nothing, length)
+                Dim valueType As Integer
+                WinApi.RegQueryValueEx(handle, valueName, 0, valueType, Nothing, length)
                 If length <> 0 Then
                     buf = New Byte(length - 1) {}
-                    WinApi.RegQueryValueEx(handle, valueName, 0, tdw, buf, length)
+                    WinApi.RegQueryValueEx(handle, valueName, 0, valueType, buf, length)
                 End If
             End If
         Finally

@@ -68,8 +68,8 @@ Public Class XMLFunctions
         Dim found As Boolean
         n = BaseNode
         Dim sl() As String = path.Split(SLASH)
-        b = CType(sl.GetUpperBound(0), Int16)
-        If path.EndsWith("/") Then b -= CType(1, Int16)
+        b = sl.GetUpperBound(0)
+        If path.EndsWith("/") Then b -= 1
         For i = 0 To b
             found = False
             For Each n2 As XmlNode In n.ChildNodes
@@ -104,7 +104,7 @@ Public Class XMLFunctions
         Dim i As Int16 'Location of comma
         s = GetAttrib(Node, attr)
         'split string
-        i = CType(s.IndexOf(","), Int16)
+        i = s.IndexOf(",")
         If i < 0 Then Return New Point
         Try
             Return New Point(CType(s.Substring(0, i), Integer), _
@@ -115,11 +115,11 @@ Public Class XMLFunctions
 
     End Function
     Public Shared Function GetRectAttrib(ByVal Node As System.Xml.XmlElement, ByVal attr As String) As Rectangle
-        Dim sb As String
+        Dim s As String
         Dim sr() As String
-        sb = GetAttrib(Node, attr)
+        s = GetAttrib(Node, attr)
         'split string by commas
-        sr = sb.Split(COMMA)
+        sr = s.Split(COMMA)
         'We should now have 4 elements:
         If sr.GetUpperBound(0) <> 3 Then
             Return New Rectangle
@@ -144,20 +144,20 @@ Public Class XMLFunctions
 
     Public Shared Function ColorToString(ByVal col As System.Drawing.Color) As String
         If col.A = 0 Then Return ""
-        Return CType(col.R, String) & " " & CType(col.G, String) & " " & CType(col.B, String)
+        Return col.R & " " & col.G & " " & col.B
     End Function
 
     Public Shared Function SizeToString(ByVal siz As Size) As String
-        Return CType(siz.Width, String) & "," & CType(siz.Height, String)
+        Return siz.Width & "," & siz.Height
     End Function
 
     Public Shared Function PointToString(ByVal pt As Point) As String
-        Return CType(pt.X, String) & "," & CType(pt.Y, String)
+        Return pt.X & "," & pt.Y
     End Function
 
     Public Shared Function RectToString(ByVal rect As Rectangle) As String
-        Return CType(rect.X, String) & "," & CType(rect.Y, String) & "," & _
-            CType(rect.Width, String) & "," & CType(rect.Height, String)
+        Return rect.X & "," & rect.Y & "," & _
+            rect.Width & "," & rect.Height
     End Function
 
     Public Shared Sub SetFont(ByVal node As XmlElement, ByRef font As Font)
